@@ -445,7 +445,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
         _genFun.CheckSession()
 
         If Not IsPostBack Then
-
+            DrawTable()
         End If
     End Sub
 
