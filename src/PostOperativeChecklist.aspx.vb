@@ -69,7 +69,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
             oTable.Controls.Add(RowHead)
 
             ' No header rows are added after this point. An empty or missing group table leaves
-            ' just the header row.
+            ' the header row and the General section.
             Dim objTableGroup As New DataTable
             objTableGroup = objTheater.GetCheckListGroup("TH", "POSOPCHK", "")
             If Not IsNothing(objTableGroup) AndAlso objTableGroup.Rows.Count > 0 Then
@@ -251,6 +251,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
 
                     End If
                 Next
+            End If
                 Dim objTableGen As New DataTable
                 Dim strselectchk As String
                 strselectchk = "SELECT distinct CHKLISTGROUPMAPPING.CCN_SLNO"
@@ -262,8 +263,8 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                 ' Lists the active TH/POSOPCHK items that are mapped to no group. They are shown
                 ' under a "General" heading so that ungrouped items still appear.
                 objTableGen = objTheater.GetCheckList("TH", Request.Item("Tbslno"), "POSOPCHK", " and COMMONCHECKLIST.CCN_SLNO not in(" & strselectchk.Trim & ")  ")
-                ' This section sits inside the group-count check, so General rows are drawn only
-                ' when at least one group exists.
+                ' This section runs after the group check, so General rows are drawn whether or
+                ' not any group exists.
                 If objTableGen.Rows.Count > 0 Then
                     Dim RowGroup As New Web.UI.WebControls.TableRow
                     Dim cellGroupText As New Web.UI.WebControls.TableCell
@@ -428,7 +429,6 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
 
                 End If
 
-            End If
 
             plhChkList.Controls.Add(oTable)
         Catch ex As Exception

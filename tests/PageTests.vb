@@ -119,10 +119,13 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub HeaderAloneWithoutGroupsAndNothingCheckedWithoutAnswers()
+    Public Sub GeneralWithoutGroupsAndNothingCheckedWithoutAnswers()
         ClearTables()
         AddItem(14, "Pain", "Score?", "Plan?", "Y", Nothing)
-        Assert.Single(TableRows(SignedInPage("/PostOperativeChecklist.aspx?Tbslno=1")))
+        Dim general = TableRows(SignedInPage("/PostOperativeChecklist.aspx?Tbslno=1"))
+        Assert.Equal(3, general.Count)
+        Assert.Contains("<b>General</b>", general(1))
+        Assert.Contains("id=""hidQuestSlno_0_0"" type=""hidden"" value=""14""", general(2))
 
         AddChecklist()
         Dim rows = TableRows(SignedInPage("/PostOperativeChecklist.aspx?Tbslno=2"))
