@@ -149,11 +149,11 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                             cellYesCheck.Controls.Add(chkYesQuest)
                             RowQuest.Controls.Add(cellYesCheck)
 
-                            Dim cellYEsQuestText As New Web.UI.WebControls.TableCell
-                            cellYEsQuestText.Style.Add("width", "30%")
-                            cellYEsQuestText.Attributes.Add("valign", "top")
-                            Dim divYES = New Web.UI.HtmlControls.HtmlGenericControl("div")
-                            divYES.Attributes.Add("class", "DivYesQuest")
+                            Dim cellYesQuestText As New Web.UI.WebControls.TableCell
+                            cellYesQuestText.Style.Add("width", "30%")
+                            cellYesQuestText.Attributes.Add("valign", "top")
+                            Dim divYes = New Web.UI.HtmlControls.HtmlGenericControl("div")
+                            divYes.Attributes.Add("class", "DivYesQuest")
                             ' The Yes follow-up label and text area are created only when the item
                             ' has non-blank Yes question text. For other items the div is still
                             ' rendered, but empty.
@@ -162,8 +162,8 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                                 Dim lblYesQuest = New Web.UI.WebControls.Label
                                 lblYesQuest.Text = rowTable("CCC_YESQUEST").ToString
                                 lblYesQuest.Attributes.Add("class", "lblYesQuest")
-                                divYES.Controls.Add(lblYesQuest)
-                                divYES.Controls.Add(New LiteralControl("<br/>"))
+                                divYes.Controls.Add(lblYesQuest)
+                                divYes.Controls.Add(New LiteralControl("<br/>"))
                                 Dim txtYesAns = New Web.UI.HtmlControls.HtmlTextArea()
                                 txtYesAns.ID = "txtYesAnswer_" & i & "_" & j
                                 ' A null saved answer leaves the text area empty instead of
@@ -171,7 +171,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                                 If Not IsDBNull(rowTable("TBC_YESANS")) Then
                                     txtYesAns.Value = rowTable("TBC_YESANS")
                                 End If
-                                divYES.Controls.Add(txtYesAns)
+                                divYes.Controls.Add(txtYesAns)
 
                             End If
                             ' The Yes div is always rendered but hidden unless the saved answer is
@@ -179,14 +179,14 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                             If Not IsDBNull(rowTable("TBC_ANSWER")) Then
                                 If rowTable("TBC_ANSWER") = "Y" Then
                                 Else
-                                    divYES.Style.Add("display", "none")
+                                    divYes.Style.Add("display", "none")
                                 End If
                             Else
-                                divYES.Style.Add("display", "none")
+                                divYes.Style.Add("display", "none")
                             End If
 
-                            cellYEsQuestText.Controls.Add(divYES)
-                            RowQuest.Controls.Add(cellYEsQuestText)
+                            cellYesQuestText.Controls.Add(divYes)
+                            RowQuest.Controls.Add(cellYesQuestText)
 
                             Dim cellNoCheck As New Web.UI.WebControls.TableCell
                             cellNoCheck.Style.Add("width", "5%")
@@ -329,11 +329,11 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                         cellYesCheck.Controls.Add(chkYesQuest)
                         RowQuest.Controls.Add(cellYesCheck)
 
-                        Dim cellYEsQuestText As New Web.UI.WebControls.TableCell
-                        cellYEsQuestText.Style.Add("width", "30%")
-                        cellYEsQuestText.Attributes.Add("valign", "top")
-                        Dim divYES = New Web.UI.HtmlControls.HtmlGenericControl("div")
-                        divYES.Attributes.Add("class", "DivYesQuest")
+                        Dim cellYesQuestText As New Web.UI.WebControls.TableCell
+                        cellYesQuestText.Style.Add("width", "30%")
+                        cellYesQuestText.Attributes.Add("valign", "top")
+                        Dim divYes = New Web.UI.HtmlControls.HtmlGenericControl("div")
+                        divYes.Attributes.Add("class", "DivYesQuest")
                         ' Null and blank-after-trim Yes text are both treated as having no
                         ' follow-up question.
                         If Not IsDBNull(rowTable("CCC_YESQUEST")) Then
@@ -342,28 +342,28 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                                 Dim lblYesQuest = New Web.UI.WebControls.Label
                                 lblYesQuest.Text = rowTable("CCC_YESQUEST").ToString
                                 lblYesQuest.Attributes.Add("class", "lblYesQuest")
-                                divYES.Controls.Add(lblYesQuest)
-                                divYES.Controls.Add(New LiteralControl("<br/>"))
+                                divYes.Controls.Add(lblYesQuest)
+                                divYes.Controls.Add(New LiteralControl("<br/>"))
 
                                 Dim txtYesAns = New Web.UI.HtmlControls.HtmlTextArea()
                                 txtYesAns.ID = "txtYesAnswer_" & i & "_" & j
                                 If Not IsDBNull(rowTable("TBC_YESANS")) Then
                                     txtYesAns.Value = rowTable("TBC_YESANS")
                                 End If
-                                divYES.Controls.Add(txtYesAns)
+                                divYes.Controls.Add(txtYesAns)
                             End If
                         End If
                         If Not IsDBNull(rowTable("TBC_ANSWER")) Then
                             If rowTable("TBC_ANSWER") = "Y" Then
                             Else
-                                divYES.Style.Add("display", "none")
+                                divYes.Style.Add("display", "none")
                             End If
                         Else
-                            divYES.Style.Add("display", "none")
+                            divYes.Style.Add("display", "none")
                         End If
 
-                        cellYEsQuestText.Controls.Add(divYES)
-                        RowQuest.Controls.Add(cellYEsQuestText)
+                        cellYesQuestText.Controls.Add(divYes)
+                        RowQuest.Controls.Add(cellYesQuestText)
 
                         Dim cellNoCheck As New Web.UI.WebControls.TableCell
                         cellNoCheck.Style.Add("width", "5%")
