@@ -19,8 +19,8 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
             ' Clearing first stops a second call from adding another tblMasterItems table with
             ' duplicate control IDs.
             plhChkList.Controls.Clear()
-            oTable.CellPadding = "5"
-            oTable.CellSpacing = "0"
+            oTable.CellPadding = 5
+            oTable.CellSpacing = 0
             oTable.Attributes.Add("class", "CommonTable")
             oTable.ID = "tblMasterItems"
             oTable.Style.Add("margin-bottom", "25px")
@@ -70,8 +70,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
 
             ' No header rows are added after this point. An empty or missing group table leaves
             ' the header row and the General section.
-            Dim objTableGroup As New DataTable
-            objTableGroup = objTheater.GetCheckListGroup("TH", "POSOPCHK", "")
+            Dim objTableGroup As DataTable = objTheater.GetCheckListGroup("TH", "POSOPCHK", "")
             If Not IsNothing(objTableGroup) AndAlso objTableGroup.Rows.Count > 0 Then
                 For i = 0 To objTableGroup.Rows.Count - 1
 
@@ -84,17 +83,15 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                     cellGroupText.Style.Add("font-size", "12px")
                     cellGroupText.Style.Add("text-align", "left")
                     cellGroupText.Style.Add("background-color", "#CBC2C2")
-                    Dim chklistText = "<b>" & objTableGroup.Rows(i)("CGC_DESC") & "</b>"
-                    cellGroupText.Text = chklistText.Trim
+                    cellGroupText.Text = "<b>" & objTableGroup.Rows(i)("CGC_DESC") & "</b>"
                     RowGroup.Controls.Add(cellGroupText)
 
                     oTable.Controls.Add(RowGroup)
 
-                    Dim objCheckTable As New DataTable
                     ' The group code is placed inside a quoted SQL literal, so its single quotes
                     ' are doubled. A code such as A'B becomes A''B. The filter limits the list to
                     ' items mapped to this group.
-                    objCheckTable = objTheater.GetCheckList("TH", Request.Item("Tbslno"), "POSOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & objTableGroup.Rows(i)("CG_CODE").ToString.Replace("'", "''") & "')  ")
+                    Dim objCheckTable As DataTable = objTheater.GetCheckList("TH", Request.Item("Tbslno"), "POSOPCHK", " and COMMONCHECKLIST.CCN_SLNO in(select CHKLISTGROUPMAPPING.CCN_SLNO from CHKLISTGROUPMAPPING where CG_CODE='" & objTableGroup.Rows(i)("CG_CODE").ToString.Replace("'", "''") & "')  ")
                     If Not IsNothing(objCheckTable) Then
                         Dim j As Integer = 0
                         ' Serial numbers restart at 1 for each group. They are display numbers,
@@ -252,7 +249,6 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                     End If
                 Next
             End If
-                Dim objTableGen As New DataTable
                 Dim strselectchk As String
                 strselectchk = "SELECT distinct CHKLISTGROUPMAPPING.CCN_SLNO"
                 strselectchk += "                FROM CHKLISTGROUPMAPPING, COMMONCHECKLIST "
@@ -262,7 +258,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                 strselectchk += "   AND CCC_STATUS = 'Y'"
                 ' Lists the active TH/POSOPCHK items that are mapped to no group. They are shown
                 ' under a "General" heading so that ungrouped items still appear.
-                objTableGen = objTheater.GetCheckList("TH", Request.Item("Tbslno"), "POSOPCHK", " and COMMONCHECKLIST.CCN_SLNO not in(" & strselectchk.Trim & ")  ")
+                Dim objTableGen As DataTable = objTheater.GetCheckList("TH", Request.Item("Tbslno"), "POSOPCHK", " and COMMONCHECKLIST.CCN_SLNO not in(" & strselectchk.Trim & ")  ")
                 ' This section runs after the group check, so General rows are drawn whether or
                 ' not any group exists.
                 If objTableGen.Rows.Count > 0 Then
@@ -273,8 +269,7 @@ Partial Class Theatre_PostOperativeChecklist : Inherits System.Web.UI.Page
                     cellGroupText.Style.Add("font-size", "12px")
                     cellGroupText.Style.Add("text-align", "left")
                     cellGroupText.Style.Add("background-color", "#CBC2C2")
-                    Dim chklistText As String = "<b>General</b>"
-                    cellGroupText.Text = chklistText.Trim
+                    cellGroupText.Text = "<b>General</b>"
                     RowGroup.Controls.Add(cellGroupText)
 
                     oTable.Controls.Add(RowGroup)
