@@ -51,7 +51,7 @@ CONF
 nginx -p "$PWD/.run" -c "$PWD/.run/nginx.conf"
 
 for _ in $(seq 60); do
-  curl -s -o /dev/null "http://127.0.0.1:$PORT/Login.aspx" && break
+  curl -sf -o /dev/null "http://127.0.0.1:$PORT/Login.aspx" && break
   sleep 1
 done
 echo "Open http://127.0.0.1:$PORT/PostOperativeChecklist.aspx?Tbslno=1"
